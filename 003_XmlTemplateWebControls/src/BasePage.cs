@@ -1,0 +1,529 @@
+using System;
+using System.Diagnostics;
+using System.Configuration;
+using System.IO; 
+using System.Text;
+using System.Xml; 
+using System.Reflection; 
+using System.Web.UI;
+using System.Web.UI.WebControls;
+using System.Web.UI.HtmlControls;
+using System.Web;
+using System.Web.Caching;
+using System.ComponentModel;
+
+namespace XmlTemplate.WebControls
+{
+	public class BasePage : Page
+	{
+		#region Constructor
+		public BasePage()
+		{
+			HttpContext context = HttpContext.Current;
+			if (context != null)
+			{
+				_Controls = new ControlCollection(this);
+                
+				if (context.Request.QueryString["XmlTemplate"] != null)
+					this.XmlTemplate = context.Server.MapPath(context.Request.QueryString["XmlTemplate"].ToString());
+				else if (context.Request.Cookies["XmlTemplate"] != null)
+					this.XmlTemplate = context.Server.MapPath(context.Request.Cookies["XmlTemplate"].Value);
+                                     
+				if (this.XmlTemplate == null)
+				{
+					String strXmlTemplate = ConfigurationSettings.AppSettings["XmlTemplate"];
+					if (strXmlTemplate!=null)
+						this.XmlTemplate = context.Server.MapPath(strXmlTemplate);
+				}
+			}
+		}
+		#endregion
+
+		#region Private Variables
+		private string _PageTitle;
+		private string _PageMetaData;
+		private string _PageStyleSheet;
+		private string _PageJavaScript;
+		private string _PageBodyAttributes;
+		private string _XmlTemplate=null;
+
+		private BaseHtml _Html;
+		private ValidatorCollection _validators = null;
+		private ControlCollection _Controls = null;
+		#endregion
+
+		#region Public Variables
+		public BaseHtml Html
+		{
+			get{ return _Html;}
+			set{ _Html=value;}
+		}
+
+		public string XmlTemplate
+		{
+			get{ return _XmlTemplate;}
+			set{ _XmlTemplate=value;}
+		}
+
+		public string PageTitle
+		{
+			get{ return _PageTitle;}
+			set{ _PageTitle=value;}
+		}
+
+		public string PageMetaData
+		{
+			get{ return _PageMetaData;}
+			set{ _PageMetaData=value;}
+		}
+
+		public string PageStyleSheet
+		{
+			get{ return _PageStyleSheet;}
+			set{ _PageStyleSheet=value;}
+		}
+
+		public string PageJavaScript
+		{
+			get{ return _PageJavaScript;}
+			set{ _PageJavaScript=value;}
+		}
+
+		public string PageBodyAttributes
+		{
+			get{ return _PageBodyAttributes;}
+			set
+			{
+				string AttrList=value.Replace("\"","");
+				AttrList=AttrList.Replace("'","");
+				_PageBodyAttributes=AttrList;
+			}
+		}
+		#endregion
+
+		protected override void AddParsedSubObject(Object Control)
+		{
+			if (this.XmlTemplate != null)
+				_Controls.Add((Control) Control);
+			else
+				base.Controls.Add((Control)Control);
+		}
+
+		protected override void OnInit(EventArgs e)
+		{
+			base.OnInit(e);
+            
+			if (this.XmlTemplate!=null)
+			{
+				if (base.Validators.Count > 0)
+				{
+					_validators = new ValidatorCollection();
+					foreach (BaseValidator validators in base.Validators)
+						_validators.Add(validators);
+				}
+				this.Html = ParseXmlTemplate();
+
+				if (_validators != null)
+				{
+					foreach (BaseValidator validators in _validators)
+						base.Validators.Add(validators);
+				}
+				this.Controls.Add(Html);
+			}
+		}
+
+		protected override void OnPreRender(EventArgs e)
+		{
+			base.OnPreRender(e);
+            
+			if (this.XmlTemplate != null)
+			{
+				if (PageTitle!=null)
+				{
+					Html.Head.Title.Controls.Clear();
+					Html.Head.Title.Controls.Add(new LiteralControl(PageTitle));
+				}
+
+				if (PageJavaScript != null)
+				{
+					StringBuilder sbJavaScript=new StringBuilder();
+					string[] strJavaScript=_PageJavaScript.Split(',');
+					foreach (string strScript in strJavaScript)
+					{
+						sbJavaScript.Append("<script language=\"javascript\" src=\"");
+						sbJavaScript.Append(strScript);
+						sbJavaScript.Append("\"></script>");
+						Html.Head.Custom.Controls.Add(new LiteralControl(sbJavaScript.ToString()));
+						sbJavaScript.Length=0;
+					}
+				}
+
+				if (PageStyleSheet != null)
+				{
+					StringBuilder sbStyleSheet=new StringBuilder();
+					string[] strStyles=PageStyleSheet.Split(',');
+					foreach (string strStyle in strStyles)
+					{
+						sbStyleSheet.Append("<link rel=\"stylesheet\" type=\"text/css\" href=\"");
+						sbStyleSheet.Append(strStyle);
+						sbStyleSheet.Append("\" />");
+						Html.Head.Custom.Controls.Add(new LiteralControl(sbStyleSheet.ToString()));
+						sbStyleSheet.Length=0;
+					}
+				}
+
+				if (PageBodyAttributes != null)
+				{
+					try
+					{
+						string[] strAttributes=PageBodyAttributes.Split(' ');
+						foreach(string strAttr in strAttributes)
+						{
+							string[] strParts=strAttr.Split('=');
+							string attrName=strParts[0];
+							string attrValue=strParts[1];
+
+							Html.Body.Attributes.Add(attrName,attrValue);
+						}
+					}
+					catch{}
+				}
+			}
+			
+		}
+
+		private Stream CopyStream(MemoryStream ms)
+		{
+			MemoryStream outStream=new MemoryStream(); 
+			ms.WriteTo(outStream); 
+			outStream.Position=0; 
+			return outStream; 
+		} 
+        
+		private Stream GetXmlTemplate()
+		{
+			if (Cache.Get(this.XmlTemplate)!=null)
+			{
+				MemoryStream ms =(MemoryStream)Cache.Get(this.XmlTemplate);
+				ms.Position=0;
+				return CopyStream(ms);
+			}
+			else
+			{
+				System.IO.FileStream file = null;
+				try
+				{
+					file = new System.IO.FileStream(this.XmlTemplate, System.IO.FileMode.Open, System.IO.FileAccess.Read);
+					MemoryStream ms =new MemoryStream(); 
+					byte[] buffer=new byte[1024]; 
+					int count; 
+					while ((count=file.Read(buffer,0,buffer.Length))!=0)
+						ms.Write(buffer,0,count);
+                    
+					ms.Position=0; 
+					CacheDependency File = new CacheDependency(new String[] {this.XmlTemplate}); 
+					Cache.Insert(this.XmlTemplate, ms, File); 
+                    
+					return CopyStream(ms);
+				}
+				catch (Exception ex)
+				{
+					throw new ApplicationException("Unable to cache XML template (" + ex.Message + "): " + this.XmlTemplate);
+				}
+				finally 
+				{ 
+					if (file != null)
+						file.Close(); 
+				}
+			}
+		}
+        
+		private BaseHtml ParseXmlTemplate()
+		{
+			Trace.Warn("Start ParseXmlTemplate");
+			bool ready= false;
+			XmlTextReader reader=null; 
+			BaseHtml root=null;
+			Control targetCtl=null;
+            
+			try
+			{
+				reader =new XmlTextReader(GetXmlTemplate()); 
+				reader.XmlResolver=null;
+                
+				object templateXmlNs=reader.NameTable.Add("http://www.syrivo.net/templates"); 
+				object templateXmlNsTag1=reader.NameTable.Add("contentplaceholder"); 
+				object templateXmlNsTag2=reader.NameTable.Add("placeholder"); 
+				object templateXmlNsTag3=reader.NameTable.Add("usercontrol"); 
+				object templateXmlNsTag4=reader.NameTable.Add("servercontrol"); 
+				object templateXmlNsTag4b=reader.NameTable.Add("type"); 
+				object templateXmlTag1=reader.NameTable.Add("html"); 
+				object templateXmlTag2=reader.NameTable.Add("head"); 
+				object templateXmlTag3=reader.NameTable.Add("title"); 
+				object templateXmlTag4=reader.NameTable.Add("body"); 
+				object templateXmlTag5=reader.NameTable.Add("form"); 
+
+				while (reader.Read())
+				{
+					if (reader.NodeType != XmlNodeType.EndElement && reader.NodeType != XmlNodeType.Comment)
+					{
+						if (reader.NamespaceURI.ToLower().Equals(templateXmlNs)) 
+						{ 
+							string idAttr=reader.GetAttribute("id");
+                            
+							if (reader.LocalName.ToLower().Equals(templateXmlNsTag1)) 
+							{ 
+								if (reader.NodeType==XmlNodeType.Element)
+								{
+									PlaceHolder pg=new PlaceHolder();
+									if (idAttr!=null)
+										pg.ID=idAttr;
+                                    
+									ready=true;
+                                    
+									if (root.Body.Form==null)
+										root.Body.Form=new BaseForm();
+									root.Body.Form.Content=pg;
+									AddControls(pg,root);
+								}
+								else if (reader.NodeType==XmlNodeType.EndElement)
+									targetCtl=targetCtl.Parent;
+                                
+							} 
+							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag3)) 
+							{ 
+								try 
+								{ 
+									Control uc0 = LoadControl(reader.GetAttribute("src")); 
+									if (idAttr!=string.Empty)
+										uc0.ID=idAttr;
+                                    
+									targetCtl.Controls.Add(uc0); 
+								} 
+								catch (Exception ex) 
+								{ 
+									throw new ApplicationException("Error loading template user control.", ex); 
+								}
+							} 
+							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag4)) 
+							{ 
+								string type=reader.GetAttribute("type");
+
+								try 
+								{ 
+									Type _type=null;
+									object ctl2=null;
+									if (Cache.Get(type) == null) 
+									{ 
+										string className=type.Substring(0, type.IndexOf(",")).Trim();
+										string assemblyInfo=type.Substring(type.IndexOf(",") + 1 ).Trim();
+                                                                           
+										Assembly ctl2Assembly=LoadAssembly(assemblyInfo);
+										_type=ctl2Assembly.GetType(className, true, true);
+										ConstructorInfo ci=_type.GetConstructor(new Type[0]);
+										ctl2=ci.Invoke(null);
+										Cache.Insert(type, ci); 
+									} 
+									else
+									{ 
+										ctl2=((ConstructorInfo)Cache[type]).Invoke(null);
+										_type=ctl2.GetType();
+									} 
+                 
+									while(reader.MoveToNextAttribute())
+									{
+										if (!reader.LocalName.ToLower().Equals(templateXmlNsTag4b))
+										{
+											// This section interrogates the control to determine if the assigned property 
+											// name in the XML template is a valid property, and to determine the parameter 
+											// type 
+											PropertyInfo propInfo=_type.GetProperty(reader.LocalName, 
+												BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.Public); 
+
+											if (propInfo != null)
+											{
+												ParameterInfo[] parameters=propInfo.DeclaringType.GetProperty(reader.LocalName, 
+													BindingFlags.IgnoreCase | BindingFlags.Instance 
+													| BindingFlags.Public).GetSetMethod().GetParameters();
+
+												object typedValue=TypeDescriptor.GetConverter(parameters[0].ParameterType).ConvertFrom(reader.Value);
+
+												propInfo.SetValue(ctl2, typedValue, null);
+											}
+										}
+									} 
+                                    
+									targetCtl.Controls.Add((Control)ctl2); 
+								} 
+								catch (Exception ex) 
+								{ 
+									throw new ApplicationException("Error loading template server control: " + type, ex); 
+								} 
+							} 
+						} 
+						else if (reader.LocalName.ToLower().Equals(templateXmlTag1)) 
+						{
+							if (reader.NodeType==XmlNodeType.Element)
+							{
+								root=new BaseHtml();
+								targetCtl=root;
+							}
+						}
+						else if (reader.LocalName.ToLower().Equals(templateXmlTag2)) 
+						{
+							if (reader.NodeType==XmlNodeType.Element)
+							{
+								BaseHead head=new BaseHead();
+								head.Custom=new PlaceHolder();
+								root.Head=head;
+								targetCtl=head;
+							}
+						}
+						else if (reader.LocalName.ToLower().Equals(templateXmlTag3)) 
+						{
+							if (reader.NodeType==XmlNodeType.Element)
+							{
+								HtmlGenericControl title=new HtmlGenericControl("title");
+								root.Head.Title=title;
+								targetCtl=title;
+
+							}
+							else
+								targetCtl=root.Head;
+						}
+						else if (reader.LocalName.ToLower().Equals(templateXmlTag4))
+						{
+							if (reader.NodeType==XmlNodeType.Element)
+							{
+								BaseBody body=new BaseBody();
+								while(reader.MoveToNextAttribute())
+									body.Attributes.Add(reader.Name, reader.Value);
+								reader.MoveToElement();
+                                
+								root.Body=body;
+								targetCtl=body;
+                                
+								if (root.Head==null)
+								{
+									root.Head=new BaseHead();
+									root.Head.Title=new HtmlGenericControl("title");
+								}
+							}
+						}
+						else if (reader.LocalName.ToLower().Equals(templateXmlTag5))
+						{
+							if (reader.NodeType==XmlNodeType.Element)
+							{
+								string idAttr=reader.GetAttribute("id");
+                                
+								BaseForm form=new BaseForm();
+								form.ID=(idAttr==string.Empty)?"pageForm":idAttr;
+                                
+								root.Body.Form=form;
+								targetCtl=form;
+							}
+							else if(reader.NodeType==XmlNodeType.EndElement)
+								targetCtl=targetCtl.Parent;
+						}
+						
+						else if (targetCtl != null) 
+						{ 
+							LiteralControl ctl0=new LiteralControl(); 
+							if (reader.NodeType==XmlNodeType.Element) 
+								ctl0.Text =WriteStartElement(reader); 
+							else if (reader.NodeType==XmlNodeType.Text) 
+								ctl0.Text = reader.Value; 
+							else if (reader.NodeType==XmlNodeType.EndElement) 
+								ctl0.Text =WriteEndElement(reader.LocalName); 
+							targetCtl.Controls.Add(ctl0); 
+						} 
+					} 
+				} 
+			} 
+			catch (Exception ex) 
+			{ 
+				throw new ApplicationException("Template file cannot be parsed:" + ex.Message); 
+			} 
+			finally
+			{
+				if (reader != null) 
+					reader.Close(); 
+			}
+
+			Trace.Warn("End ParseXmlTemplate");
+
+			if (ready==false)
+				throw new ApplicationException("Template Error: You must add a ContentPlaceHolder tag with an id of \"MainContent\" into the template.");  
+
+			return root;
+		}
+		private Assembly LoadAssembly(string assemblyInfo)
+		{ 
+			try
+			{
+				return Assembly.Load(assemblyInfo);
+			} 
+			catch 
+			{ 
+				return Assembly.LoadWithPartialName(assemblyInfo);
+			}
+		}
+
+		private string WriteStartElement(XmlReader reader) 
+		{ 
+			if (reader.IsEmptyElement) 
+				return reader.ReadOuterXml(); 
+			else
+			{ 
+				StringWriter sl = new StringWriter(); ; 
+				XmlTextWriter writer = new XmlTextWriter(sl); 
+				writer.WriteStartElement(reader.LocalName); 
+				writer.WriteAttributes(reader, false); 
+				writer.WriteEndElement(); 
+				writer.Close(); 
+				return sl.ToString(); 
+			}
+		} 
+
+		private string WriteEndElement(string elementName) 
+		{ 
+			return "</" + elementName + ">"; 
+		}
+
+		private void AddControls(PlaceHolder content, BaseHtml root) 
+		{
+			Trace.Warn("Start Add Controls");
+			int iCnt=_Controls.Count;
+            
+			for (int i=0;i<iCnt;i++)
+			{
+				Control ctl=(Control)_Controls[i];
+				if (ctl is System.Web.UI.HtmlControls.HtmlForm)
+				{
+					int iFormCnt=ctl.Controls.Count;
+					for (int j=0;j<iFormCnt;j++)
+					{
+						AddControl((Control)ctl.Controls[j],content);
+					}
+				}
+				else
+					AddControl((Control)ctl,content);
+			}
+            
+			_Controls.Clear();
+			Trace.Warn("End Add Controls");
+             
+		}
+
+		private void AddControl(Control ctl, PlaceHolder content)
+		{
+			if (ctl is System.Web.UI.PartialCachingControl)
+			{
+				if (((System.Web.UI.PartialCachingControl)ctl).CachedControl != null)
+					content.Controls.Add(((System.Web.UI.PartialCachingControl)ctl).CachedControl);
+			}
+			else
+				content.Controls.Add((Control)ctl);
+		}
+	}
+}
