@@ -1,6 +1,7 @@
 Option Explicit On 
 
 Public Class BaseEditForm
+    Implements IEditForm
 
     Public Event StateChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -16,7 +17,7 @@ Public Class BaseEditForm
     ''' Only an explicit Yes lets the close go ahead; any other answer sets Cancel and keeps the
     ''' form open with its changes.
     ''' </summary>
-    Protected Overloads Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
+    Protected Overloads Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs) Implements IEditForm.Close
         If mIsDirty Then
             If System.Windows.Forms.MessageBox.Show("You will lose your unsaved changes if you close the form. Do you want to continuge", "Did you think about this", MessageBoxButtons.YesNo) <> DialogResult.Yes Then
                 e.Cancel = True
@@ -31,7 +32,7 @@ Public Class BaseEditForm
     Protected mIsDirty As Boolean
     Protected mIsNew As Boolean
 
-    ReadOnly Property IsDirty() As Boolean
+    ReadOnly Property IsDirty() As Boolean Implements IEditForm.IsDirty
         Get
             Return mIsDirty
         End Get
@@ -39,18 +40,18 @@ Public Class BaseEditForm
     ''' <summary>
     ''' A fresh record starts clean, so it closes without a prompt until edited.
     ''' </summary>
-    Overridable Sub MakeNew()
+    Overridable Sub MakeNew() Implements IEditForm.MakeNew
         mIsDirty = False
         mIsNew = True
         OnStateChanged(Me, New System.EventArgs)
     End Sub
-    Overridable Sub DoSave()
+    Overridable Sub DoSave() Implements IEditForm.Save
         mIsDirty = False
         mIsNew = False
         OnStateChanged(Me, New System.EventArgs)
     End Sub
 
-    Overridable Sub DoShow(ByVal frmMDIParent As Form)
+    Overridable Sub DoShow(ByVal frmMDIParent As Form) Implements IEditForm.Show
         ' The parent is set before Show so the form opens inside it.
         MdiParent = frmMDIParent
         MyBase.Show()
