@@ -144,6 +144,9 @@ namespace XmlTemplate.WebControls
 					Html.Head.Title.Controls.Add(new LiteralControl(PageTitle));
 				}
 
+				if (PageMetaData != null)
+					Html.Head.Custom.Controls.Add(new LiteralControl(PageMetaData));
+
 				if (PageJavaScript != null)
 				{
 					StringBuilder sbJavaScript=new StringBuilder();
@@ -265,7 +268,7 @@ namespace XmlTemplate.WebControls
 
 				while (reader.Read())
 				{
-					if (reader.NodeType != XmlNodeType.EndElement && reader.NodeType != XmlNodeType.Comment)
+					if (reader.NodeType != XmlNodeType.Whitespace && reader.NodeType != XmlNodeType.Comment)
 					{
 						if (reader.NamespaceURI.ToLower().Equals(templateXmlNs)) 
 						{ 
@@ -479,8 +482,8 @@ namespace XmlTemplate.WebControls
 				XmlTextWriter writer = new XmlTextWriter(sl); 
 				writer.WriteStartElement(reader.LocalName); 
 				writer.WriteAttributes(reader, false); 
-				writer.WriteEndElement(); 
-				writer.Close(); 
+				writer.WriteRaw(string.Empty); 
+				writer.Flush(); 
 				return sl.ToString(); 
 			}
 		} 
@@ -501,9 +504,11 @@ namespace XmlTemplate.WebControls
 				if (ctl is System.Web.UI.HtmlControls.HtmlForm)
 				{
 					int iFormCnt=ctl.Controls.Count;
+					Control[] formControls=new Control[iFormCnt];
+					ctl.Controls.CopyTo(formControls,0);
 					for (int j=0;j<iFormCnt;j++)
 					{
-						AddControl((Control)ctl.Controls[j],content);
+						AddControl(formControls[j],content);
 					}
 				}
 				else

@@ -141,6 +141,9 @@ namespace XmlTemplate.Web.Controls
 					Html.Head.Title.Controls.Add(new LiteralControl(PageTitle));
 				}
 
+				if (PageMetaData != null)
+					Html.Head.Custom.Controls.Add(new LiteralControl(PageMetaData));
+
 				if (PageJavaScript != null)
 				{
 					StringBuilder javaScripts = new StringBuilder();
@@ -247,6 +250,10 @@ namespace XmlTemplate.Web.Controls
 								}
 								else
 									parent.Controls.Add(placeholder);
+
+								// What it holds goes into it; its end moves back to its parent.
+								if (!reader.IsEmptyElement)
+									parent = placeholder;
 							}
 							else
 							if (reader.NodeType == XmlNodeType.EndElement)

@@ -1,0 +1,1 @@
+<%@ Control Language="C#" %><p class="headlines">Headlines from the user control</p>
