@@ -474,18 +474,16 @@ namespace XmlTemplate.WebControls
 
 		private string WriteStartElement(XmlReader reader) 
 		{ 
+			StringWriter sl = new StringWriter(); ; 
+			XmlTextWriter writer = new XmlTextWriter(sl); 
+			writer.WriteStartElement(reader.LocalName); 
+			writer.WriteAttributes(reader, false); 
 			if (reader.IsEmptyElement) 
-				return reader.ReadOuterXml(); 
+				writer.WriteEndElement(); 
 			else
-			{ 
-				StringWriter sl = new StringWriter(); ; 
-				XmlTextWriter writer = new XmlTextWriter(sl); 
-				writer.WriteStartElement(reader.LocalName); 
-				writer.WriteAttributes(reader, false); 
 				writer.WriteRaw(string.Empty); 
-				writer.Flush(); 
-				return sl.ToString(); 
-			}
+			writer.Flush(); 
+			return sl.ToString(); 
 		} 
 
 		private string WriteEndElement(string elementName) 

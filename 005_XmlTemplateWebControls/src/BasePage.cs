@@ -389,9 +389,6 @@ namespace XmlTemplate.Web.Controls
 
 		private string WriteStartElement(XmlReader reader)
 		{
-			if (reader.IsEmptyElement)
-				return reader.ReadOuterXml();
-
 			StringBuilder sb = new StringBuilder();
 			sb.Append("<");
 			sb.Append(reader.LocalName);
@@ -410,7 +407,7 @@ namespace XmlTemplate.Web.Controls
 			//	Move the reader back to the element node.  
 			reader.MoveToElement();
 
-			sb.Append(">");
+			sb.Append(reader.IsEmptyElement ? " />" : ">");
 
 			return sb.ToString();
 		}

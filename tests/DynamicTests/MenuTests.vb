@@ -45,6 +45,7 @@ Public Class MenuTests
             TopMenu(parent, "Forms").MenuItems(Array.IndexOf(Texts(TopMenu(parent, "Forms")), "BaseEditForm")).PerformClick()
             Dim child As BaseEditForm = Assert.IsType(Of BaseEditForm)(parent.ActiveMdiChild)
             Assert.Same(parent, child.MdiParent)
+            Assert.Equal("BaseEditForm", child.Name)
             Assert.Equal("False - False", child.Text)
             Assert.Equal(New Boolean() {True, False, True}, New Boolean() {file.MenuItems(0).Enabled, file.MenuItems(1).Enabled, file.MenuItems(2).Enabled})
 

@@ -25,7 +25,7 @@ namespace WebTests
 			Assert.NotNull(html.SelectSingleNode("/html/body/form[@id='pageForm']/span[@id='lblWelcome']"));
 			// What the nested place holders hold stays in them, and the footer after them stays in the body.
 			Assert.NotNull(html.SelectSingleNode("/html/body/div[@class='side']/p[@class='headlines']"));
-			Assert.Equal("footer", html.SelectSingleNode("/html/body/*[last()]").InnerText);
+			Assert.Equal("footerexample", html.SelectSingleNode("/html/body/*[last()]").InnerText);
 		}
 
 		[Fact]

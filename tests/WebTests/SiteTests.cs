@@ -39,7 +39,7 @@ namespace WebTests
 			// Static markup keeps its end tags, and the head's link stays out of the title.
 			Assert.Contains("<div class=\"top\">SyriVo header</div>", page);
 			Assert.Contains("</title><link rel=\"icon\" href=\"favicon.ico\" /></head>", page);
-			Assert.EndsWith("</form><p>footer</p></body></html>", page.Trim());
+			Assert.EndsWith("</form><p>footer<br />SyriVo</p></body></html>", page.Trim());
 			Assert.Contains("<span id=\"served\" style=\"display:inline-block;color:Red;width:120px;\">Served by the template</span>", page);
 			// Every control of the page's server form moves, in order, into the content place.
 			XmlNode form = html.SelectSingleNode("/html/body/form[@id='pageForm']");
