@@ -38,6 +38,7 @@ Public MustInherit Class BaseMDIParent
         MyBase.OnLoad(e)
     End Sub
 
+    ' Only an assembly that references this library can hold its edit forms.
     Private Function UsesDynamicSupport(ByVal asm As [Assembly]) As Boolean
         For Each name As AssemblyName In asm.GetReferencedAssemblies()
             If name.Name = GetType(BaseMDIParent).Assembly.GetName().Name Then
