@@ -28,10 +28,15 @@ namespace XmlTemplate.WebControls
 					this.XmlTemplate = context.Server.MapPath(context.Request.QueryString["XmlTemplate"].ToString());
 				else if (context.Request.Cookies["XmlTemplate"] != null)
 					this.XmlTemplate = context.Server.MapPath(context.Request.Cookies["XmlTemplate"].Value);
+
+				// A template that the request names must lie in the folder of the configured one.
+				String strXmlTemplate = ConfigurationSettings.AppSettings["XmlTemplate"];
+				if (this.XmlTemplate != null && (strXmlTemplate == null || !Path.GetFullPath(this.XmlTemplate).StartsWith(
+					Path.GetDirectoryName(context.Server.MapPath(strXmlTemplate)) + Path.DirectorySeparatorChar, StringComparison.Ordinal)))
+					this.XmlTemplate = null;
                                      
 				if (this.XmlTemplate == null)
 				{
-					String strXmlTemplate = ConfigurationSettings.AppSettings["XmlTemplate"];
 					if (strXmlTemplate!=null)
 						this.XmlTemplate = context.Server.MapPath(strXmlTemplate);
 				}
@@ -183,6 +188,8 @@ namespace XmlTemplate.WebControls
 						foreach(string strAttr in strAttributes)
 						{
 							string[] strParts=strAttr.Split('=');
+							if (strParts.Length<2)
+								continue;
 							string attrName=strParts[0];
 							string attrValue=strParts[1];
 
@@ -288,12 +295,14 @@ namespace XmlTemplate.WebControls
 										root.Body.Form=new BaseForm();
 									root.Body.Form.Content=pg;
 									AddControls(pg,root);
+									if (!reader.IsEmptyElement)
+										targetCtl=pg;
 								}
 								else if (reader.NodeType==XmlNodeType.EndElement)
 									targetCtl=targetCtl.Parent;
                                 
 							} 
-							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag3)) 
+							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag3) && reader.NodeType==XmlNodeType.Element) 
 							{ 
 								try 
 								{ 
@@ -308,7 +317,7 @@ namespace XmlTemplate.WebControls
 									throw new ApplicationException("Error loading template user control.", ex); 
 								}
 							} 
-							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag4)) 
+							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag4) && reader.NodeType==XmlNodeType.Element) 
 							{ 
 								string type=reader.GetAttribute("type");
 
@@ -410,6 +419,7 @@ namespace XmlTemplate.WebControls
 								{
 									root.Head=new BaseHead();
 									root.Head.Title=new HtmlGenericControl("title");
+									root.Head.Custom=new PlaceHolder();
 								}
 							}
 						}
@@ -420,7 +430,7 @@ namespace XmlTemplate.WebControls
 								string idAttr=reader.GetAttribute("id");
                                 
 								BaseForm form=new BaseForm();
-								form.ID=(idAttr==string.Empty)?"pageForm":idAttr;
+								form.ID=(idAttr==null || idAttr==string.Empty)?"pageForm":idAttr;
                                 
 								root.Body.Form=form;
 								targetCtl=form;
@@ -435,7 +445,7 @@ namespace XmlTemplate.WebControls
 							if (reader.NodeType==XmlNodeType.Element) 
 								ctl0.Text =WriteStartElement(reader); 
 							else if (reader.NodeType==XmlNodeType.Text) 
-								ctl0.Text = reader.Value; 
+								ctl0.Text = HttpUtility.HtmlEncode(reader.Value); 
 							else if (reader.NodeType==XmlNodeType.EndElement) 
 								ctl0.Text =WriteEndElement(reader.LocalName); 
 							targetCtl.Controls.Add(ctl0); 

@@ -1,5 +1,6 @@
 using System;
 using System.Configuration;
+using System.IO;
 using System.Text;
 using System.Web;
 using System.Web.UI;
@@ -83,10 +84,15 @@ namespace XmlTemplate.Web.Controls
 				if (context.Request.Cookies["XmlTemplate"] != null)
 					this.XmlTemplate = context.Server.MapPath(context.Request.Cookies["XmlTemplate"].Value);
 
+			//	A template that the request names must lie in the folder of the one in web.config.
+			string appSetting = ConfigurationSettings.AppSettings["XmlTemplate"];
+			if (this.XmlTemplate != null && (appSetting == null || !Path.GetFullPath(this.XmlTemplate).StartsWith(
+				Path.GetDirectoryName(context.Server.MapPath(appSetting)) + Path.DirectorySeparatorChar, StringComparison.Ordinal)))
+				this.XmlTemplate = null;
+
 			if (this.XmlTemplate == null)
 			{
 				//	Default from web.config
-				string appSetting = ConfigurationSettings.AppSettings["XmlTemplate"];
 				if (appSetting != null) 
 					this.XmlTemplate = context.Server.MapPath(appSetting);
 			}
@@ -184,6 +190,8 @@ namespace XmlTemplate.Web.Controls
 						foreach (string attr in PageBodyAttributes.Split(' '))
 						{
 							string[] keyValue = attr.Split('=');
+							if (keyValue.Length < 2)
+								continue;
 							string key = keyValue[0];
 							string val = keyValue[1];
 
@@ -261,7 +269,7 @@ namespace XmlTemplate.Web.Controls
 						}
 						else
 						// These are the user controls.
-						if (reader.LocalName.Equals(ucName))
+						if (reader.LocalName.Equals(ucName) && reader.NodeType == XmlNodeType.Element)
 						{
 							try
 							{
@@ -333,6 +341,13 @@ namespace XmlTemplate.Web.Controls
 						
 							rtnHtml.Body = body;
 							parent = body;
+
+							if (rtnHtml.Head == null)
+							{
+								rtnHtml.Head = new BaseHead();
+								rtnHtml.Head.Title = new HtmlGenericControl("title");
+								rtnHtml.Head.Custom = new PlaceHolder();
+							}
 						}
 					}
 					else
@@ -360,7 +375,7 @@ namespace XmlTemplate.Web.Controls
 							c.Text = WriteStartElement(reader);
 						else
 						if (reader.NodeType == XmlNodeType.Text)
-							c.Text = reader.Value;
+							c.Text = HttpUtility.HtmlEncode(reader.Value);
 						else
 						if (reader.NodeType == XmlNodeType.EndElement)
 							c.Text = WriteEndElement(reader.LocalName);
@@ -400,7 +415,7 @@ namespace XmlTemplate.Web.Controls
 				sb.Append(" ");
 				sb.Append(reader.LocalName);
 				sb.Append("=\"");
-				sb.Append(reader.Value);
+				sb.Append(HttpUtility.HtmlAttributeEncode(reader.Value));
 				sb.Append("\"");
 			}
 			

@@ -89,6 +89,32 @@ namespace WebTests
 		}
 
 		[Fact]
+		public void RequestedTemplateMayHaveNoHeadAndEndTagsButMustBeInTheTemplatesFolder()
+		{
+			string text = "<html xmlns:t=\"http://www.syrivo.net/templates\"><body class=\"nohead\"><div><t:usercontrol id=\"code\" src=\"~/UserControls/RecentCodeAdditions.ascx\"></t:usercontrol></div>"
+				+ "<form id=\"f\"><t:contentplaceholder id=\"MainContent\"></t:contentplaceholder><p>in form</p></form><p>after</p></body></html>";
+			try
+			{
+				File.WriteAllText(Path.Combine(Site, "Templates", "TestNoHead.xml"), text);
+				XmlDocument html = new XmlDocument();
+				html.LoadXml(Host.Get("/?XmlTemplate=Templates/TestNoHead.xml"));
+				Assert.Equal(2, html.SelectNodes("/html/head/link[@rel='stylesheet']").Count);
+				Assert.NotNull(html.SelectSingleNode("/html/body/div/h3"));
+				Assert.NotNull(html.SelectSingleNode("/html/body/form/p[.='in form']"));
+				Assert.Equal("after", html.SelectSingleNode("/html/body/*[last()]").InnerText);
+
+				File.WriteAllText(Path.Combine(Site, "TestOutside.xml"), text);
+				Assert.Contains("<body class=\"site\"", Host.Get("/?XmlTemplate=TestOutside.xml"));
+				Assert.Contains("<body class=\"site\"", Host.Get("/", "XmlTemplate=TestOutside.xml"));
+			}
+			finally
+			{
+				File.Delete(Path.Combine(Site, "Templates", "TestNoHead.xml"));
+				File.Delete(Path.Combine(Site, "TestOutside.xml"));
+			}
+		}
+
+		[Fact]
 		public void AlertsShowOnlyTheMatchingTitlesAndHideWhenNoneMatch()
 		{
 			string page = Host.Get("/");
