@@ -5,7 +5,7 @@ using Xunit;
 namespace WebTests
 {
 	/// <summary>
-	/// The XmlTemplate.Web.Controls (005) example application, through the host.
+	/// The XmlTemplate.Web.Controls example application, through the host.
 	/// </summary>
 	[Collection("host")]
 	public class ExampleTests
@@ -31,7 +31,7 @@ namespace WebTests
 		[Fact]
 		public void TemplateWithoutAContentPlaceHolderGivesTheTemplateError()
 		{
-			string template = Path.Combine(Host.Root, "005_XmlTemplateWebControls", "example", "Templates", "TestNoContent.xml");
+			string template = Path.Combine(Host.Root, "XmlTemplate.Web.Controls", "example", "Templates", "TestNoContent.xml");
 			try
 			{
 				File.WriteAllText(template, "<html xmlns:t=\"http://www.syrivo.net/templates\"><head><title>x</title></head><body><form><t:PlaceHolder id=\"Other\" /></form></body></html>");
@@ -46,7 +46,7 @@ namespace WebTests
 		[Fact]
 		public void RequestedTemplateMayHaveNoHeadAndEndTagsButMustBeInTheTemplatesFolder()
 		{
-			string example = Path.Combine(Host.Root, "005_XmlTemplateWebControls", "example");
+			string example = Path.Combine(Host.Root, "XmlTemplate.Web.Controls", "example");
 			string text = "<html xmlns:t=\"http://www.syrivo.net/templates\"><body class=\"nohead\"><form><t:PlaceHolder id=\"Content\"></t:PlaceHolder><p>in form</p></form>"
 				+ "<t:PlaceHolder id=\"side\"><t:UserControl id=\"headlines\" src=\"~/Headlines.ascx\"></t:UserControl></t:PlaceHolder><p>after</p></body></html>";
 			try

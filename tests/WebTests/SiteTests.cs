@@ -10,12 +10,12 @@ using Xunit;
 namespace WebTests
 {
 	/// <summary>
-	/// The SyriVo site (004_SyriVo) on XmlTemplate.WebControls (003), through the host.
+	/// The SyriVo site on XmlTemplate.WebControls, through the host.
 	/// </summary>
 	[Collection("host")]
 	public class SiteTests
 	{
-		static readonly string Site = Path.Combine(Host.Root, "004_SyriVo", "src");
+		static readonly string Site = Path.Combine(Host.Root, "SyriVo", "src");
 
 		static string Field(string page, string name)
 		{
