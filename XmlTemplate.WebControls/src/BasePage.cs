@@ -25,7 +25,7 @@ namespace XmlTemplate.WebControls
 				_Controls = new ControlCollection(this);
                 
 				if (context.Request.QueryString["XmlTemplate"] != null)
-					this.XmlTemplate = context.Server.MapPath(context.Request.QueryString["XmlTemplate"].ToString());
+					this.XmlTemplate = context.Server.MapPath(context.Request.QueryString["XmlTemplate"]);
 				else if (context.Request.Cookies["XmlTemplate"] != null)
 					this.XmlTemplate = context.Server.MapPath(context.Request.Cookies["XmlTemplate"].Value);
 
@@ -106,12 +106,12 @@ namespace XmlTemplate.WebControls
 		}
 		#endregion
 
-		protected override void AddParsedSubObject(Object Control)
+		protected override void AddParsedSubObject(Object obj)
 		{
 			if (this.XmlTemplate != null)
-				_Controls.Add((Control) Control);
+				_Controls.Add((Control) obj);
 			else
-				base.Controls.Add((Control)Control);
+				base.Controls.Add((Control)obj);
 		}
 
 		protected override void OnInit(EventArgs e)
@@ -123,15 +123,15 @@ namespace XmlTemplate.WebControls
 				if (base.Validators.Count > 0)
 				{
 					_validators = new ValidatorCollection();
-					foreach (BaseValidator validators in base.Validators)
-						_validators.Add(validators);
+					foreach (BaseValidator validator in base.Validators)
+						_validators.Add(validator);
 				}
 				this.Html = ParseXmlTemplate();
 
 				if (_validators != null)
 				{
-					foreach (BaseValidator validators in _validators)
-						base.Validators.Add(validators);
+					foreach (BaseValidator validator in _validators)
+						base.Validators.Add(validator);
 				}
 				this.Controls.Add(Html);
 			}
@@ -231,8 +231,8 @@ namespace XmlTemplate.WebControls
 						ms.Write(buffer,0,count);
                     
 					ms.Position=0; 
-					CacheDependency File = new CacheDependency(new String[] {this.XmlTemplate}); 
-					Cache.Insert(this.XmlTemplate, ms, File); 
+					CacheDependency dependency = new CacheDependency(new String[] {this.XmlTemplate}); 
+					Cache.Insert(this.XmlTemplate, ms, dependency); 
                     
 					return CopyStream(ms);
 				}
@@ -262,16 +262,15 @@ namespace XmlTemplate.WebControls
 				reader.XmlResolver=null;
                 
 				object templateXmlNs=reader.NameTable.Add("http://www.syrivo.net/templates"); 
-				object templateXmlNsTag1=reader.NameTable.Add("contentplaceholder"); 
-				object templateXmlNsTag2=reader.NameTable.Add("placeholder"); 
-				object templateXmlNsTag3=reader.NameTable.Add("usercontrol"); 
-				object templateXmlNsTag4=reader.NameTable.Add("servercontrol"); 
-				object templateXmlNsTag4b=reader.NameTable.Add("type"); 
-				object templateXmlTag1=reader.NameTable.Add("html"); 
-				object templateXmlTag2=reader.NameTable.Add("head"); 
-				object templateXmlTag3=reader.NameTable.Add("title"); 
-				object templateXmlTag4=reader.NameTable.Add("body"); 
-				object templateXmlTag5=reader.NameTable.Add("form"); 
+				object templateXmlNsContentPlaceHolder=reader.NameTable.Add("contentplaceholder"); 
+				object templateXmlNsUserControl=reader.NameTable.Add("usercontrol"); 
+				object templateXmlNsServerControl=reader.NameTable.Add("servercontrol"); 
+				object templateXmlNsType=reader.NameTable.Add("type"); 
+				object templateXmlHtml=reader.NameTable.Add("html"); 
+				object templateXmlHead=reader.NameTable.Add("head"); 
+				object templateXmlTitle=reader.NameTable.Add("title"); 
+				object templateXmlBody=reader.NameTable.Add("body"); 
+				object templateXmlForm=reader.NameTable.Add("form"); 
 
 				while (reader.Read())
 				{
@@ -281,7 +280,7 @@ namespace XmlTemplate.WebControls
 						{ 
 							string idAttr=reader.GetAttribute("id");
                             
-							if (reader.LocalName.ToLower().Equals(templateXmlNsTag1)) 
+							if (reader.LocalName.ToLower().Equals(templateXmlNsContentPlaceHolder)) 
 							{ 
 								if (reader.NodeType==XmlNodeType.Element)
 								{
@@ -302,54 +301,54 @@ namespace XmlTemplate.WebControls
 									targetCtl=targetCtl.Parent;
                                 
 							} 
-							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag3) && reader.NodeType==XmlNodeType.Element) 
+							else if (reader.LocalName.ToLower().Equals(templateXmlNsUserControl) && reader.NodeType==XmlNodeType.Element) 
 							{ 
 								try 
 								{ 
-									Control uc0 = LoadControl(reader.GetAttribute("src")); 
+									Control userControl = LoadControl(reader.GetAttribute("src")); 
 									if (idAttr!=string.Empty)
-										uc0.ID=idAttr;
+										userControl.ID=idAttr;
                                     
-									targetCtl.Controls.Add(uc0); 
+									targetCtl.Controls.Add(userControl); 
 								} 
 								catch (Exception ex) 
 								{ 
 									throw new ApplicationException("Error loading template user control.", ex); 
 								}
 							} 
-							else if (reader.LocalName.ToLower().Equals(templateXmlNsTag4) && reader.NodeType==XmlNodeType.Element) 
+							else if (reader.LocalName.ToLower().Equals(templateXmlNsServerControl) && reader.NodeType==XmlNodeType.Element) 
 							{ 
 								string type=reader.GetAttribute("type");
 
 								try 
 								{ 
-									Type _type=null;
-									object ctl2=null;
+									Type controlType=null;
+									object serverControl=null;
 									if (Cache.Get(type) == null) 
 									{ 
 										string className=type.Substring(0, type.IndexOf(",")).Trim();
 										string assemblyInfo=type.Substring(type.IndexOf(",") + 1 ).Trim();
                                                                            
-										Assembly ctl2Assembly=LoadAssembly(assemblyInfo);
-										_type=ctl2Assembly.GetType(className, true, true);
-										ConstructorInfo ci=_type.GetConstructor(new Type[0]);
-										ctl2=ci.Invoke(null);
+										Assembly controlAssembly=LoadAssembly(assemblyInfo);
+										controlType=controlAssembly.GetType(className, true, true);
+										ConstructorInfo ci=controlType.GetConstructor(new Type[0]);
+										serverControl=ci.Invoke(null);
 										Cache.Insert(type, ci); 
 									} 
 									else
 									{ 
-										ctl2=((ConstructorInfo)Cache[type]).Invoke(null);
-										_type=ctl2.GetType();
+										serverControl=((ConstructorInfo)Cache[type]).Invoke(null);
+										controlType=serverControl.GetType();
 									} 
                  
 									while(reader.MoveToNextAttribute())
 									{
-										if (!reader.LocalName.ToLower().Equals(templateXmlNsTag4b))
+										if (!reader.LocalName.ToLower().Equals(templateXmlNsType))
 										{
 											// This section interrogates the control to determine if the assigned property 
 											// name in the XML template is a valid property, and to determine the parameter 
 											// type 
-											PropertyInfo propInfo=_type.GetProperty(reader.LocalName, 
+											PropertyInfo propInfo=controlType.GetProperty(reader.LocalName, 
 												BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.Public); 
 
 											if (propInfo != null)
@@ -360,12 +359,12 @@ namespace XmlTemplate.WebControls
 
 												object typedValue=TypeDescriptor.GetConverter(parameters[0].ParameterType).ConvertFrom(reader.Value);
 
-												propInfo.SetValue(ctl2, typedValue, null);
+												propInfo.SetValue(serverControl, typedValue, null);
 											}
 										}
 									} 
                                     
-									targetCtl.Controls.Add((Control)ctl2); 
+									targetCtl.Controls.Add((Control)serverControl); 
 								} 
 								catch (Exception ex) 
 								{ 
@@ -373,7 +372,7 @@ namespace XmlTemplate.WebControls
 								} 
 							} 
 						} 
-						else if (reader.LocalName.ToLower().Equals(templateXmlTag1)) 
+						else if (reader.LocalName.ToLower().Equals(templateXmlHtml)) 
 						{
 							if (reader.NodeType==XmlNodeType.Element)
 							{
@@ -381,7 +380,7 @@ namespace XmlTemplate.WebControls
 								targetCtl=root;
 							}
 						}
-						else if (reader.LocalName.ToLower().Equals(templateXmlTag2)) 
+						else if (reader.LocalName.ToLower().Equals(templateXmlHead)) 
 						{
 							if (reader.NodeType==XmlNodeType.Element)
 							{
@@ -391,7 +390,7 @@ namespace XmlTemplate.WebControls
 								targetCtl=head;
 							}
 						}
-						else if (reader.LocalName.ToLower().Equals(templateXmlTag3)) 
+						else if (reader.LocalName.ToLower().Equals(templateXmlTitle)) 
 						{
 							if (reader.NodeType==XmlNodeType.Element)
 							{
@@ -403,7 +402,7 @@ namespace XmlTemplate.WebControls
 							else
 								targetCtl=root.Head;
 						}
-						else if (reader.LocalName.ToLower().Equals(templateXmlTag4))
+						else if (reader.LocalName.ToLower().Equals(templateXmlBody))
 						{
 							if (reader.NodeType==XmlNodeType.Element)
 							{
@@ -423,7 +422,7 @@ namespace XmlTemplate.WebControls
 								}
 							}
 						}
-						else if (reader.LocalName.ToLower().Equals(templateXmlTag5))
+						else if (reader.LocalName.ToLower().Equals(templateXmlForm))
 						{
 							if (reader.NodeType==XmlNodeType.Element)
 							{
@@ -441,14 +440,14 @@ namespace XmlTemplate.WebControls
 						
 						else if (targetCtl != null) 
 						{ 
-							LiteralControl ctl0=new LiteralControl(); 
+							LiteralControl literal=new LiteralControl(); 
 							if (reader.NodeType==XmlNodeType.Element) 
-								ctl0.Text =WriteStartElement(reader); 
+								literal.Text =WriteStartElement(reader); 
 							else if (reader.NodeType==XmlNodeType.Text) 
-								ctl0.Text = HttpUtility.HtmlEncode(reader.Value); 
+								literal.Text = HttpUtility.HtmlEncode(reader.Value); 
 							else if (reader.NodeType==XmlNodeType.EndElement) 
-								ctl0.Text =WriteEndElement(reader.LocalName); 
-							targetCtl.Controls.Add(ctl0); 
+								literal.Text =WriteEndElement(reader.LocalName); 
+							targetCtl.Controls.Add(literal); 
 						} 
 					} 
 				} 
@@ -484,8 +483,8 @@ namespace XmlTemplate.WebControls
 
 		private string WriteStartElement(XmlReader reader) 
 		{ 
-			StringWriter sl = new StringWriter(); ; 
-			XmlTextWriter writer = new XmlTextWriter(sl); 
+			StringWriter sw = new StringWriter(); 
+			XmlTextWriter writer = new XmlTextWriter(sw); 
 			writer.WriteStartElement(reader.LocalName); 
 			writer.WriteAttributes(reader, false); 
 			if (reader.IsEmptyElement) 
@@ -493,7 +492,7 @@ namespace XmlTemplate.WebControls
 			else
 				writer.WriteRaw(string.Empty); 
 			writer.Flush(); 
-			return sl.ToString(); 
+			return sw.ToString(); 
 		} 
 
 		private string WriteEndElement(string elementName) 
@@ -508,7 +507,7 @@ namespace XmlTemplate.WebControls
             
 			for (int i=0;i<iCnt;i++)
 			{
-				Control ctl=(Control)_Controls[i];
+				Control ctl=_Controls[i];
 				if (ctl is System.Web.UI.HtmlControls.HtmlForm)
 				{
 					int iFormCnt=ctl.Controls.Count;
@@ -520,7 +519,7 @@ namespace XmlTemplate.WebControls
 					}
 				}
 				else
-					AddControl((Control)ctl,content);
+					AddControl(ctl,content);
 			}
             
 			_Controls.Clear();
@@ -536,7 +535,7 @@ namespace XmlTemplate.WebControls
 					content.Controls.Add(((System.Web.UI.PartialCachingControl)ctl).CachedControl);
 			}
 			else
-				content.Controls.Add((Control)ctl);
+				content.Controls.Add(ctl);
 		}
 	}
 }
