@@ -103,7 +103,7 @@ Public MustInherit Class BaseMDIParent
     End Sub
 
     Private Sub mnuSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuSave.Click
-        CType(mActiveForm, IEditForm).Save()
+        mActiveForm.DoSave()
     End Sub
 
     Private Sub mnuClose_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuClose.Click

@@ -6,10 +6,9 @@ Imports System.Windows.Forms
 Public Class Utility
 
     Public Shared Function BuildSubMenu(ByVal text As String, ByVal ParamArray items() As MenuItem) As MenuItem
-        Dim cnt As Integer = 0
         Dim i As Integer
         'microsoft bug. all menu items become indexed. this corrects it.
-        For i = cnt To items.GetUpperBound(0)
+        For i = 0 To items.GetUpperBound(0)
             items(i).Index = i
         Next
         Return New MenuItem(text, items)
