@@ -78,7 +78,7 @@ namespace XmlTemplate.Web.Controls
 
 			// See if there is a query string
 			if (context.Request.QueryString["XmlTemplate"] != null)
-				this.XmlTemplate = context.Server.MapPath(context.Request.QueryString["XmlTemplate"].ToString());
+				this.XmlTemplate = context.Server.MapPath(context.Request.QueryString["XmlTemplate"]);
 			else
 				//	See if there is a cookie
 				if (context.Request.Cookies["XmlTemplate"] != null)
@@ -98,12 +98,12 @@ namespace XmlTemplate.Web.Controls
 			}
 		}
 
-		protected override void AddParsedSubObject (Object Control) 
+		protected override void AddParsedSubObject (Object obj) 
 		{ 
 			if (this.XmlTemplate != null)
-				_Controls.Add((Control)Control);
+				_Controls.Add((Control)obj);
 			else
-				base.Controls.Add((Control)Control);
+				base.Controls.Add((Control)obj);
 		}
 
 		protected override void OnInit(EventArgs e)

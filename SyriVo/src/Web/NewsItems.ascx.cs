@@ -113,12 +113,6 @@ namespace SyriVo.Web
       
 		private void Page_Load(object sender, System.EventArgs e)
 		{
-			// These locals are read but not used further in this method.
-			string cacheName=CacheName;
-			string url = URL;
-			string newsFilter = NewsFilter;
-			int cacheDuration = CacheDuration;
-         
 			LiteralControl lcHeadlineDelay = new LiteralControl();
 			// The delay is written as plain text with no formatting, e.g. 5000 renders as "5000".
 			lcHeadlineDelay.Text = HeadlineDelay.ToString();
